@@ -120,8 +120,10 @@ Public Class CrystalLibTools
                                 M.ParameterFields(ParamName).CurrentValues.Clear()
                                 M.ParameterFields(ParamName).CurrentValues.IsNoValue = True
                             End If
-                        Else
+                        ElseIf Param.ReportName = M.Name Then
                             M.SetParameterValue(Param.Name, value)
+                        Else
+                            M.SetParameterValue(Param.Name, value, Param.ReportName)
                         End If
                         Exit Property
                     End If
@@ -181,32 +183,33 @@ Public Class CrystalLibTools
             ' Silent mode forbids any window, so this check runs before the viewer is created.
             If SilentMode Then Throw New Exception("Impossible de prévisualiser un rapport lorsque silent mode est définit")
             Try
-                Dim frm As New frmCRWViewer()
-                frm.AppName = AppName
-                ' IIf evaluates both arguments. The file name becomes the window title only
-                ' when the report has an empty title.
-                frm.Text = IIf(M.SummaryInfo.ReportTitle = "", M.FileName, M.SummaryInfo.ReportTitle)
-                frm.TopMost = True
-                Try
-                    frm.report = M
+                Using frm As New frmCRWViewer()
+                    frm.AppName = AppName
+                    ' IIf evaluates both arguments. The file name becomes the window title only
+                    ' when the report has an empty title.
+                    frm.Text = IIf(M.SummaryInfo.ReportTitle = "", M.FileName, M.SummaryInfo.ReportTitle)
+                    frm.TopMost = True
+                    Try
+                        frm.report = M
 
-                    ' Refreshing runs the query, so the row count below reflects current data.
-                    M.Rows.Refresh()
-                    ' Each comparison converts to -1 for True and 0 for False, and And
-                    ' combines them bitwise. For example, no subreports and no rows give -1
-                    ' And -1 = -1, which is True, so the message is shown. If a report has one
-                    ' subreport, 0 And -1 = 0, so the viewer opens even with no main rows.
-                    If CBool(CInt(M.Subreports.Count = 0) And CInt(M.Rows.Count = 0)) Then
-                        MsgBox("Aucune donnée trouvée", MsgBoxStyle.Information)
+                        ' Refreshing runs the query, so the row count below reflects current data.
+                        M.Rows.Refresh()
+                        ' Each comparison converts to -1 for True and 0 for False, and And
+                        ' combines them bitwise. For example, no subreports and no rows give -1
+                        ' And -1 = -1, which is True, so the message is shown. If a report has one
+                        ' subreport, 0 And -1 = 0, so the viewer opens even with no main rows.
+                        If CBool(CInt(M.Subreports.Count = 0) And CInt(M.Rows.Count = 0)) Then
+                            MsgBox("Aucune donnée trouvée", MsgBoxStyle.Information)
+                            Exit Sub
+                        End If
+                        frm.ShowDialog()
+                    Catch ex As Exception
+                        ' If the refresh or the checks throw, the viewer is still shown, so the
+                        ' engine can surface its own prompt or error there.
+                        frm.ShowDialog()
                         Exit Sub
-                    End If
-                    frm.ShowDialog()
-                Catch ex As Exception
-                    ' If the refresh or the checks throw, the viewer is still shown, so the
-                    ' engine can surface its own prompt or error there.
-                    frm.ShowDialog()
-                    Exit Sub
-                End Try
+                    End Try
+                End Using
 
             Catch ex As Exception
                 ' Failures while creating or showing the form are reported in a message box
@@ -222,39 +225,40 @@ Public Class CrystalLibTools
                 Throw New Exception("Impossible de demander une confirmation en mode silencieux")
             End If
 
-            Dim frm As New frmCRWViewer()
-            frm.AppName = AppName
-            frm.report = M
-            frm.Text = IIf(M.SummaryInfo.ReportTitle = "", M.FileName, M.SummaryInfo.ReportTitle)
-            M.Rows.Refresh()
-            ' Uses the same no-data test as Preview. False tells the caller that nothing was
-            ' printed.
-            If CBool(CInt(M.Subreports.Count = 0) And CInt(M.Rows.Count = 0)) Then
-                Return False
-            End If
-            If pWithconfirmation = True Then
-                ' The form handles the confirmation. pNbCopy is not passed on this path, and
-                ' True means only that data existed.
-                frm.AskForPrint(pPrinterName)
-                Return True
-            End If
+            Using frm As New frmCRWViewer()
+                frm.AppName = AppName
+                frm.report = M
+                frm.Text = IIf(M.SummaryInfo.ReportTitle = "", M.FileName, M.SummaryInfo.ReportTitle)
+                M.Rows.Refresh()
+                ' Uses the same no-data test as Preview. False tells the caller that nothing was
+                ' printed.
+                If CBool(CInt(M.Subreports.Count = 0) And CInt(M.Rows.Count = 0)) Then
+                    Return False
+                End If
+                If pWithconfirmation = True Then
+                    ' The form handles the confirmation. pNbCopy is not passed on this path, and
+                    ' True means only that data existed.
+                    frm.AskForPrint(pPrinterName)
+                    Return True
+                End If
 
-            frm.PrintToPrinter(pPrinterName, pNbCopy, SilentMode)
-            Return True
+                frm.PrintToPrinter(pPrinterName, pNbCopy, SilentMode)
+                Return True
+            End Using
         End Function
 
         Public Sub ExportToFile(ByVal pExportFileName As String) Implements ICrystalDefinition.ICrystalReport.ExportToFile
-            ' The match is case-sensitive, and each extension is tested in turn. A name such
-            ' as "out.PDF", or one with any other extension, exports nothing and raises no
-            ' error.
-            If pExportFileName.EndsWith(".pdf") Then M.ExportToDisk(CrystalDecisions.Shared.ExportFormatType.PortableDocFormat, pExportFileName)
-            If pExportFileName.EndsWith(".xls") Then M.ExportToDisk(CrystalDecisions.Shared.ExportFormatType.Excel, pExportFileName)
-            If pExportFileName.EndsWith(".doc") Then M.ExportToDisk(CrystalDecisions.Shared.ExportFormatType.WordForWindows, pExportFileName)
-            If pExportFileName.EndsWith(".rtf") Then M.ExportToDisk(CrystalDecisions.Shared.ExportFormatType.RichText, pExportFileName)
+            ' The match ignores case, and each extension is tested in turn. A name with any
+            ' other extension is refused.
+            If Not {".pdf", ".xls", ".doc", ".rtf", ".html", ".htm"}.Contains(LCase(System.IO.Path.GetExtension(pExportFileName))) Then Throw New Exception("Le format d'export du fichier '" & pExportFileName & "' n'est pas géré!")
+            If LCase(pExportFileName).EndsWith(".pdf") Then M.ExportToDisk(CrystalDecisions.Shared.ExportFormatType.PortableDocFormat, pExportFileName)
+            If LCase(pExportFileName).EndsWith(".xls") Then M.ExportToDisk(CrystalDecisions.Shared.ExportFormatType.Excel, pExportFileName)
+            If LCase(pExportFileName).EndsWith(".doc") Then M.ExportToDisk(CrystalDecisions.Shared.ExportFormatType.WordForWindows, pExportFileName)
+            If LCase(pExportFileName).EndsWith(".rtf") Then M.ExportToDisk(CrystalDecisions.Shared.ExportFormatType.RichText, pExportFileName)
             ' "a.html" matches only this test, because it does not end with ".htm". "a.htm"
             ' gets the older HTML format.
-            If pExportFileName.EndsWith(".html") Then M.ExportToDisk(CrystalDecisions.Shared.ExportFormatType.HTML40, pExportFileName)
-            If pExportFileName.EndsWith(".htm") Then M.ExportToDisk(CrystalDecisions.Shared.ExportFormatType.HTML32, pExportFileName)
+            If LCase(pExportFileName).EndsWith(".html") Then M.ExportToDisk(CrystalDecisions.Shared.ExportFormatType.HTML40, pExportFileName)
+            If LCase(pExportFileName).EndsWith(".htm") Then M.ExportToDisk(CrystalDecisions.Shared.ExportFormatType.HTML32, pExportFileName)
         End Sub
 
         Public Sub setLogon(ByVal Server As String, ByVal Db As String, ByVal Login As String, ByVal pass As String, Optional ByVal pMode As ICrystalDefinition.ICrystalReport.en_ModeCnx = ICrystalDefinition.ICrystalReport.en_ModeCnx.Normal) Implements ICrystalDefinition.ICrystalReport.setLogon
@@ -333,14 +337,12 @@ Public Class CrystalLibTools
                        OrElse (_replaceConType = ICrystalDefinition.ICrystalReport.en_ReplaceConType.OnlyTransaction And .ServerName.ToUpper.StartsWith("DRIVER=")) _
                        OrElse (_replaceConType = ICrystalDefinition.ICrystalReport.en_ReplaceConType.ExcludeTransaction And Not .ServerName.ToUpper.StartsWith("DRIVER=")) Then
 
-                        ' Server and Db are reassigned here. An empty argument is filled from
-                        ' the first matching connection, and that value is then reused for
-                        ' later connections in the same call.
-                        If Server = "" Then Server = .ServerName
-                        If Db = "" Then Db = .DatabaseName
+                        ' An empty argument keeps the connection's own server or database.
+                        Dim ConServer As String = IIf(Server = "", .ServerName, Server)
+                        Dim ConDb As String = IIf(Db = "", .DatabaseName, Db)
 
                         If UseTrusted Then
-                            .SetConnection(Server, Db, True)
+                            .SetConnection(ConServer, ConDb, True)
                         Else
                             If Login <> "" AndAlso Pass <> "" Then
                                 ' Integrated security is switched off explicitly only in
@@ -349,9 +351,9 @@ Public Class CrystalLibTools
                                 If pMode = ICrystalDefinition.ICrystalReport.en_ModeCnx.Normal Then
                                     .IntegratedSecurity = False
                                 End If
-                                .SetConnection(Server, Db, Login, Pass)
+                                .SetConnection(ConServer, ConDb, Login, Pass)
                             Else
-                                .SetConnection(Server, Db, False)
+                                .SetConnection(ConServer, ConDb, False)
                             End If
                         End If
                     End If

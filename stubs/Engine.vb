@@ -61,11 +61,16 @@ Namespace CrystalDecisions.CrystalReports.Engine
             Next
         End Sub
 
+        ''' <summary>Sets a parameter of this document itself; one of its subreports' fails.</summary>
         Public Sub SetParameterValue(name As String, value As Object)
-            With ParameterFields(name).CurrentValues
-                .Clear()
-                .Add(value)
-            End With
+            Dim field As ParameterField = ParameterFields.Find(Function(p) p.Name = name AndAlso p.ReportName = Me.Name)
+            If field Is Nothing Then Throw New ArgumentException("Invalid parameter field name: " & name)
+            field.CurrentValues.Clear()
+            field.CurrentValues.Add(value)
+        End Sub
+
+        Public Sub SetParameterValue(name As String, value As Object, subreportName As String)
+            Subreports.Find(Function(s) s.Name = subreportName).SetParameterValue(name, value)
         End Sub
 
         ''' <summary>Sets the credentials of every connection of this document.</summary>

@@ -82,7 +82,7 @@ Public Class JobTests
         Dim viewer = Window(Sub() Open().Preview())
         Assert.IsType(Of DalneTra.frmCRWViewer)(viewer)
         Assert.Equal("Ventes du mois", viewer.Text)
-        Assert.Contains("Row Durand;80.00", viewer.Controls(0).Text)
+        Assert.Contains("Row Durand;80.00", ShownText)
         Assert.Null(Window(Sub() Assert.Throws(Of Exception)(Sub() Open(silent:=True).Preview())))
     End Sub
 
@@ -105,8 +105,8 @@ Public Class JobTests
             Dim pair = extensionAndFormat.Split(" "c)
             Assert.StartsWith(pair(1) & Environment.NewLine & "Ventes du mois", Export(report, pair(0)))
         Next
-        Assert.Null(Export(report, ".txt"))
-        Assert.Null(Export(report, ".PDF"))
+        Assert.StartsWith("PortableDocFormat", Export(report, ".PDF"))
+        Assert.Throws(Of Exception)(Function() Export(report, ".txt"))
     End Sub
 
     <Fact>

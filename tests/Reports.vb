@@ -51,6 +51,9 @@ Module Reports
         Return If(System.IO.File.Exists(file), System.IO.File.ReadAllText(file), "")
     End Function
 
+    ''' <summary>The text of the controls of the window that Window last answered.</summary>
+    Public ShownText As String
+
     ''' <summary>
     ''' Runs the action, and answers the first window that it opens (the viewer or a message box),
     ''' which closes it. Returns that window, or Nothing where none opened.
@@ -62,6 +65,7 @@ Module Reports
                                        If Application.OpenForms.Count = 0 Then Exit Sub
                                        timer.Stop()
                                        shown = Application.OpenForms(0)
+                                       ShownText = String.Join(Environment.NewLine, shown.Controls.Cast(Of Control)().Select(Function(c) c.Text))
                                        shown.DialogResult = answer
                                    End Sub
             timer.Start()

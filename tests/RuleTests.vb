@@ -53,7 +53,8 @@ Public Class RuleTests
         Assert.IsNotType(Of DalneTra.frmCRWViewer)(Window(Sub() Open(Empty).Preview()))
         Assert.IsType(Of DalneTra.frmCRWViewer)(Window(Sub() Open("<Report><Subreport><Row>1</Row></Subreport></Report>").Preview()))
         Dim missingClient = DalneTra.CrystalLibTools.init("Tests").loadreport(NewFile(Ventes))
-        Assert.Contains("Parameter Client: no value", Window(Sub() missingClient.Preview()).Controls(0).Text)
+        Window(Sub() missingClient.Preview())
+        Assert.Contains("Parameter Client: no value", ShownText)
     End Sub
 
     <Fact>
