@@ -194,11 +194,9 @@ Public Class CrystalLibTools
 
                         ' Refreshing runs the query, so the row count below reflects current data.
                         M.Rows.Refresh()
-                        ' Each comparison converts to -1 for True and 0 for False, and And
-                        ' combines them bitwise. For example, no subreports and no rows give -1
-                        ' And -1 = -1, which is True, so the message is shown. If a report has one
-                        ' subreport, 0 And -1 = 0, so the viewer opens even with no main rows.
-                        If CBool(CInt(M.Subreports.Count = 0) And CInt(M.Rows.Count = 0)) Then
+                        ' The message is shown only when there are no subreports and no rows. If
+                        ' a report has one subreport, the viewer opens even with no main rows.
+                        If M.Subreports.Count = 0 And M.Rows.Count = 0 Then
                             MsgBox("Aucune donnée trouvée", MsgBoxStyle.Information)
                             Exit Sub
                         End If
@@ -232,7 +230,7 @@ Public Class CrystalLibTools
                 M.Rows.Refresh()
                 ' Uses the same no-data test as Preview. False tells the caller that nothing was
                 ' printed.
-                If CBool(CInt(M.Subreports.Count = 0) And CInt(M.Rows.Count = 0)) Then
+                If M.Subreports.Count = 0 And M.Rows.Count = 0 Then
                     Return False
                 End If
                 If pWithconfirmation = True Then
