@@ -275,20 +275,20 @@ Public Class CrystalLibTools
             ' still has another password cause SetDatabaseLogon on all documents. If all
             ' already match, nothing more is done.
             If Login <> "" AndAlso pass <> "" Then
-                Dim bLoginOK As Boolean = False
+                Dim bLoginDiffers As Boolean = False
                 For ix = 0 To M.DataSourceConnections.Count - 1
                     With M.DataSourceConnections(ix)
-                        bLoginOK = bLoginOK OrElse .UserID <> Login OrElse .Password <> pass
+                        bLoginDiffers = bLoginDiffers OrElse .UserID <> Login OrElse .Password <> pass
                     End With
                 Next
                 For i = 0 To M.Subreports.Count - 1
                     For ix = 0 To M.Subreports(i).DataSourceConnections.Count - 1
                         With M.Subreports(i).DataSourceConnections(ix)
-                            bLoginOK = bLoginOK OrElse .UserID <> Login OrElse .Password <> pass
+                            bLoginDiffers = bLoginDiffers OrElse .UserID <> Login OrElse .Password <> pass
                         End With
                     Next
                 Next
-                If bLoginOK Then
+                If bLoginDiffers Then
                     M.SetDatabaseLogon(Login, pass)
                     For i = 0 To M.Subreports.Count - 1
                         M.Subreports(i).SetDatabaseLogon(Login, pass)
