@@ -62,7 +62,7 @@ Public Class CrystalLibTools
         If Not System.IO.File.Exists(pfileName) Then
             Throw New Exception("Le fichier '" & pfileName & "' n'existe pas!")
         End If
-        If pfileName.StartsWith("\\\") Then : Throw New Exception("Le chemin du fichier '" & pfileName & "' commence par '\\\' et n'est pas conforme au chemin réseau!") : End If
+        If pfileName.StartsWith("\\\") Then Throw New Exception("Le chemin du fichier '" & pfileName & "' commence par '\\\' et n'est pas conforme au chemin réseau!")
 
         Dim RT As New Report
         RT.AppName = AppName
